@@ -43,8 +43,7 @@ Public Class default2
         '
         'conn
         '
-        Me.conn.ConnectionString = "data source=203.0.113.10;initial catalog=wedding;password=YOUR_PASSWORD;persist sec" & _
-        "urity info=True;user id=rsvpuser;workstation id=devbox.example;packet size=4096"
+        Me.conn.ConnectionString = System.Configuration.ConfigurationSettings.AppSettings("conn.ConnectionString")
         '
         'cmdInsert
         '
