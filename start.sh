@@ -1,0 +1,20 @@
+#!/usr/bin/env bash
+# Builds the site and the SQL Server stand-in, starts the stand-in on 127.0.0.1:1433 (database file
+# .run/wedding.db), then serves the site on http://127.0.0.1:8080/default2.aspx
+set -e
+cd "$(dirname "$0")"
+mkdir -p .run
+dotnet build src -v q -nologo
+dotnet build stubs -v q -nologo
+pkill -f 'fastcgi-mono-server4|SqlServerStub.exe' || true
+[ -f .run/nginx.pid ] && nginx -p "$PWD/" -c nginx.conf -s stop || true
+sleep 1
+nohup mono stubs/bin/SqlServerStub.exe src/RSVP.sql .run/wedding.db > .run/stub.log 2>&1 &
+nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9000 > .run/fastcgi.log 2>&1 &
+nginx -p "$PWD/" -c nginx.conf
+for i in $(seq 60); do
+  curl -sf -o /dev/null http://127.0.0.1:8080/default2.aspx && exit 0
+  sleep 1
+done
+echo "the site did not answer; see .run/" >&2
+exit 1
