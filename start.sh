@@ -1,6 +1,5 @@
 #!/usr/bin/env bash
-# Builds the site and the SQL Server stand-in, starts the stand-in on 127.0.0.1:1433 (database file
-# .run/wedding.db), then serves the site on http://127.0.0.1:8080/default2.aspx
+# Builds the site and the SQL Server stand-in, starts the stand-in, then the site on 127.0.0.1:8080.
 set -e
 cd "$(dirname "$0")"
 mkdir -p .run
@@ -9,12 +8,7 @@ dotnet build stubs -v q -nologo
 pkill -f 'fastcgi-mono-server4|SqlServerStub.exe' || true
 [ -f .run/nginx.pid ] && nginx -p "$PWD/" -c nginx.conf -s stop || true
 sleep 1
-nohup mono stubs/bin/SqlServerStub.exe src/RSVP.sql .run/wedding.db > .run/stub.log 2>&1 &
+nohup mono stubs/bin/Debug/net48/SqlServerStub.exe src/RSVP.sql .run/wedding.db > .run/stub.log 2>&1 &
 nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9000 > .run/fastcgi.log 2>&1 &
 nginx -p "$PWD/" -c nginx.conf
-for i in $(seq 60); do
-  curl -sf -o /dev/null http://127.0.0.1:8080/default2.aspx && exit 0
-  sleep 1
-done
-echo "the site did not answer; see .run/" >&2
-exit 1
+curl -sf -o /dev/null --retry 60 --retry-delay 1 --retry-connrefused http://127.0.0.1:8080/default2.aspx

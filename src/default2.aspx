@@ -5,12 +5,12 @@
 <form id="Form1" runat="server">
 <h1><asp:Label id="Label6" runat="server">Wedding RSVP</asp:Label></h1>
 <p><asp:Label id="btnName" runat="server">Name</asp:Label><br />
-<asp:TextBox id="txtName" runat="server" MaxLength="50" />
+<asp:TextBox id="txtName" runat="server" />
 <asp:RequiredFieldValidator id="RequiredFieldValidator1" runat="server" ControlToValidate="txtName" ErrorMessage="Please enter your name.">*</asp:RequiredFieldValidator></p>
 <p><asp:Label id="Label1" runat="server">Address</asp:Label><br />
-<asp:TextBox id="txtAddress" runat="server" MaxLength="50" /></p>
+<asp:TextBox id="txtAddress" runat="server" /></p>
 <p><asp:Label id="Label2" runat="server">City</asp:Label><br />
-<asp:TextBox id="txtCity" runat="server" MaxLength="50" /></p>
+<asp:TextBox id="txtCity" runat="server" /></p>
 <p><asp:Label id="Label3" runat="server">Number attending</asp:Label>
 <asp:Label id="Label4" runat="server">(0 if you cannot come)</asp:Label><br />
 <asp:TextBox id="txtNumberAttending" runat="server" />

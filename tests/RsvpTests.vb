@@ -7,21 +7,17 @@ Imports Xunit
 
 Public Class RsvpTests
     Private Const Site = "http://127.0.0.1:8080/default2.aspx"
-    Private Const Db = "data source=127.0.0.1;initial catalog=wedding;user id=rsvpuser;password=YOUR_PASSWORD"
 
     Private Shared Function GetForm() As String
         Dim request = CType(WebRequest.Create(Site), HttpWebRequest)
-        request.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/120.0 Safari/537.36"
-        Using reader As New StreamReader(request.GetResponse().GetResponseStream())
-            Return reader.ReadToEnd()
-        End Using
+        request.UserAgent = "Mozilla/5.0 Chrome/120.0" ' a browser, which gets the validators' script
+        Return New StreamReader(request.GetResponse().GetResponseStream()).ReadToEnd()
     End Function
 
-    ' Posts the form as the browser does and returns the response, an error response included.
+    ' Posts the form as a browser does; an error response is returned too.
     Private Shared Function Reply(count As String) As HttpWebResponse
-        Dim form = GetForm()
-        Dim body = "txtName=Ann+Lee&txtAddress=1+Mill+Road&txtCity=Leeds&txtComments=See+you&btnSubmit=Submit&txtNumberAttending=" & count
-        For Each field As Match In Regex.Matches(form, "name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
+        Dim body = "txtName=Ann+Lee&txtAddress=Mill+Road&txtCity=Leeds&txtComments=Hi&btnSubmit=Submit&txtNumberAttending=" & count
+        For Each field As Match In Regex.Matches(GetForm(), "name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
             body &= "&" & field.Groups(1).Value & "=" & Uri.EscapeDataString(field.Groups(2).Value)
         Next
         Dim request = CType(WebRequest.Create(Site), HttpWebRequest)
@@ -32,28 +28,28 @@ Public Class RsvpTests
             writer.Write(body)
         End Using
         Try
-            Return CType(request.GetResponse(), HttpWebResponse)
+            Return request.GetResponse()
         Catch ex As WebException When ex.Response IsNot Nothing
-            Return CType(ex.Response, HttpWebResponse)
+            Return ex.Response
         End Try
     End Function
 
-    Private Shared Function Query(sql As String, Optional id As Integer = 0) As Object()
-        Using conn As New SqlConnection(Db)
+    ' The first row of a query through the stand-in, with @id as a parameter.
+    Private Shared Function Query(sql As String, id As Integer) As Object()
+        Using conn As New SqlConnection("data source=127.0.0.1;user id=rsvpuser;password=YOUR_PASSWORD")
             conn.Open()
             Dim cmd As New SqlCommand(sql, conn)
             cmd.Parameters.AddWithValue("@id", id)
-            Using reader = cmd.ExecuteReader()
-                If Not reader.Read() Then Return Nothing
-                Dim row(reader.FieldCount - 1) As Object
-                reader.GetValues(row)
-                Return row
-            End Using
+            Dim reader = cmd.ExecuteReader()
+            If Not reader.Read() Then Return Nothing
+            Dim row(reader.FieldCount - 1) As Object
+            reader.GetValues(row)
+            Return row
         End Using
     End Function
 
     Private Shared Function HighestId() As Integer
-        Return CInt(Query("SELECT ISNULL(MAX(ID), 1) FROM dbo.RSVP")(0))
+        Return Query("SELECT ISNULL(MAX(ID), 1) FROM dbo.RSVP", 0)(0)
     End Function
 
     <Fact>
@@ -76,7 +72,7 @@ Public Class RsvpTests
             Assert.Equal(page, response.Headers("Location"))
         End Using
         Dim row = Query("SELECT Name, Address, City, Comments, NumberAttending FROM dbo.RSVP WHERE ID = @id", id)
-        Assert.Equal(New Object() {"Ann Lee", "1 Mill Road", "Leeds", "See you", count}, row)
+        Assert.Equal(New Object() {"Ann Lee", "Mill Road", "Leeds", "Hi", count}, row)
     End Sub
 
     <Fact>
