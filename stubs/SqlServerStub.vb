@@ -37,7 +37,8 @@ Module SqlServerStub
                 Dim message As New MemoryStream(), header As Byte()
                 Do ' a message may span packets; status bit 0 marks the last
                     header = net.ReadBytes(8)
-                    message.Write(net.ReadBytes(header(2) * 256 + header(3) - 8), 0, header(2) * 256 + header(3) - 8)
+                    Dim body = net.ReadBytes(header(2) * 256 + header(3) - 8)
+                    message.Write(body, 0, body.Length)
                 Loop Until (header(1) And 1) = 1
                 message.Position = 0
                 Dim r As New BinaryReader(message, Encoding.Unicode)
