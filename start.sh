@@ -1,5 +1,4 @@
 #!/usr/bin/env bash
-# Builds the site and the SQL Server stand-in, starts the stand-in, then the site on 127.0.0.1:8080.
 set -e
 cd "$(dirname "$0")"
 mkdir -p .run

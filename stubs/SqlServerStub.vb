@@ -9,7 +9,7 @@ Imports System.Threading
 Imports Mono.Data.Sqlite
 
 Module SqlServerStub
-    ' SQL collation Latin1 (code page 1252), sent at login and with every NVARCHAR column.
+    ' SQL collation Latin1 (code page 1252), sent at login and with each column.
     Private ReadOnly Collation As Byte() = {9, 4, &HD0, 0, &H34}
     Private db As SqliteConnection
 
@@ -17,7 +17,7 @@ Module SqlServerStub
         Dim isNew = Not File.Exists(args(1))
         db = New SqliteConnection("Data Source=:memory:")
         db.Open()
-        ' Attached as dbo, so that dbo.RSVP names the table as it does in SQL Server.
+        ' Attached as dbo, so that dbo.RSVP names the table.
         Dim attach As New SqliteCommand("ATTACH @file AS dbo", db)
         attach.Parameters.AddWithValue("@file", args(1))
         attach.ExecuteNonQuery()
@@ -70,7 +70,7 @@ Module SqlServerStub
                 s.Write(New Byte() {4, 1, CByte(size \ 256), CByte(size Mod 256), 0, 0, 1, 0}, 0, 8)
                 reply.WriteTo(s)
             Loop
-        Catch ex As Exception ' the client has gone
+        Catch ' the client has gone
         End Try
         s.Close()
     End Sub
@@ -100,7 +100,7 @@ Module SqlServerStub
         Throw New NotSupportedException("TDS type " & type)
     End Function
 
-    ' Replies with the statement's result set as NVARCHAR columns and its row count, or with its error.
+    ' Replies with the result set as NVARCHAR columns and the row count, or with the error.
     Private Sub Execute(w As BinaryWriter, cmd As SqliteCommand)
         SyncLock db
             Try
