@@ -14,7 +14,8 @@
 <p><asp:Label id="Label3" runat="server">Number attending</asp:Label>
 <asp:Label id="Label4" runat="server">(0 if you cannot come)</asp:Label><br />
 <asp:TextBox id="txtNumberAttending" runat="server" />
-<asp:RequiredFieldValidator id="RequiredFieldValidator2" runat="server" ControlToValidate="txtNumberAttending" ErrorMessage="Please enter how many will attend.">*</asp:RequiredFieldValidator></p>
+<asp:RequiredFieldValidator id="RequiredFieldValidator2" runat="server" ControlToValidate="txtNumberAttending" ErrorMessage="Please enter how many will attend.">*</asp:RequiredFieldValidator>
+<asp:CompareValidator id="CompareValidator1" runat="server" ControlToValidate="txtNumberAttending" Operator="DataTypeCheck" Type="Integer" ErrorMessage="Please enter a whole number.">*</asp:CompareValidator></p>
 <p><asp:Label id="Label5" runat="server">Comments</asp:Label><br />
 <asp:TextBox id="txtComments" runat="server" TextMode="MultiLine" MaxLength="512" /></p>
 <asp:ValidationSummary id="ValidationSummary1" runat="server" />

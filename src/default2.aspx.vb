@@ -15,6 +15,7 @@ Public Class default2
     Private dreader As SqlClient.SqlDataReader
     Private RSVPid As Integer
     Private EmailBody As String
+    Private Shared ReadOnly idLock As New Object()
 
     Protected WithEvents txtComments As System.Web.UI.WebControls.TextBox
     Protected WithEvents RequiredFieldValidator2 As System.Web.UI.WebControls.RequiredFieldValidator
@@ -82,38 +83,42 @@ Public Class default2
     ''' which ends the response.
     ''' </summary>
     Private Sub btnSubmit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSubmit.Click
+        If Not Page.IsValid Then Exit Sub
+
+        ' One reply at a time, so that no two read the same next ID.
+        SyncLock idLock
+            'Let's start adding the id.
+            conn.Open()
+            ' The query returns the highest ID plus one. For example, 7 gives 8, and an empty table
+            ' gives 2 because ISNULL supplies 1.
+            dreader = cmdGetID.ExecuteReader()
+
+            ' An aggregate query always returns exactly one row, so this Read is not checked.
+            dreader.Read()
+            RSVPid = CInt(dreader("ID"))
+
+            ' Closing here releases the connection from the open reader so the insert can reopen it.
+            conn.Close()
 
 
-        'Let's start adding the id.
-        conn.Open()
-        ' The query returns the highest ID plus one. For example, 7 gives 8, and an empty table
-        ' gives 2 because ISNULL supplies 1.
-        dreader = cmdGetID.ExecuteReader()
+            'Let's insert the data.
+            conn.Open()
+            Try
+                With cmdInsert
+                    .Parameters("@id").Value = RSVPid
 
-        ' An aggregate query always returns exactly one row, so this Read is not checked.
-        dreader.Read()
-        RSVPid = CInt(dreader("ID"))
-
-        ' Closing here releases the connection from the open reader so the insert can reopen it.
-        conn.Close()
-
-
-        'Let's insert the data.
-        conn.Open()
-        With cmdInsert
-            .Parameters("@id").Value = RSVPid
-
-            .Parameters("@name").Value = txtName.Text
-            .Parameters("@address").Value = txtAddress.Text
-            .Parameters("@city").Value = txtCity.Text
-            .Parameters("@comments").Value = txtComments.Text
-            ' The text is converted to Int only when the command runs, so non-numeric input throws
-            ' at ExecuteNonQuery.
-            .Parameters("@numberattending").Value = txtNumberAttending.Text
-            .Parameters("@rsvpdate").Value = Now()
-        End With
-        cmdInsert.ExecuteNonQuery()
-        conn.Close()
+                    .Parameters("@name").Value = txtName.Text
+                    .Parameters("@address").Value = txtAddress.Text
+                    .Parameters("@city").Value = txtCity.Text
+                    .Parameters("@comments").Value = txtComments.Text
+                    .Parameters("@numberattending").Value = txtNumberAttending.Text
+                    .Parameters("@rsvpdate").Value = Now()
+                End With
+                cmdInsert.ExecuteNonQuery()
+            Finally
+                conn.Close()
+            End Try
+        End SyncLock
 
         ' The row is already saved at this point. A count of 0 or less goes to sorry.htm, and a
         ' count of 3, for example, goes to thankyou.htm.

@@ -1,4 +1,4 @@
-' Tests through the running site (start.sh) and the SQL Server stand-in, as the site itself joins them.
+' Tests through the running site (start.sh) and the SQL Server stand-in.
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
@@ -14,7 +14,6 @@ Public Class RsvpTests
         Return New StreamReader(request.GetResponse().GetResponseStream()).ReadToEnd()
     End Function
 
-    ' Posts the form as a browser does; an error response is returned too.
     Private Shared Function Reply(count As String) As HttpWebResponse
         Dim body = "txtName=Ann+Lee&txtAddress=Mill+Road&txtCity=Leeds&txtComments=Hi&btnSubmit=Submit&txtNumberAttending=" & count
         For Each field As Match In Regex.Matches(GetForm(), "name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
@@ -27,21 +26,16 @@ Public Class RsvpTests
         Using writer As New StreamWriter(request.GetRequestStream())
             writer.Write(body)
         End Using
-        Try
-            Return request.GetResponse()
-        Catch ex As WebException When ex.Response IsNot Nothing
-            Return ex.Response
-        End Try
+        Return request.GetResponse()
     End Function
 
-    ' The first row of a query through the stand-in, with @id as a parameter.
     Private Shared Function Query(sql As String, id As Integer) As Object()
         Using conn As New SqlConnection("data source=127.0.0.1;user id=rsvpuser;password=YOUR_PASSWORD")
             conn.Open()
             Dim cmd As New SqlCommand(sql, conn)
             cmd.Parameters.AddWithValue("@id", id)
             Dim reader = cmd.ExecuteReader()
-            If Not reader.Read() Then Return Nothing
+            reader.Read()
             Dim row(reader.FieldCount - 1) As Object
             reader.GetValues(row)
             Return row
@@ -76,10 +70,19 @@ Public Class RsvpTests
     End Sub
 
     <Fact>
-    Public Sub NonNumericCountGivesErrorAndSavesNothing()
+    Public Sub SimultaneousRepliesAreAllSaved()
         Dim before = HighestId()
-        Using response = Reply("three")
-            Assert.Equal(HttpStatusCode.InternalServerError, response.StatusCode)
+        Parallel.For(0, 8, Sub(i) Reply("2").Close())
+        Assert.Equal(before + 8, HighestId())
+    End Sub
+
+    <Theory>
+    <InlineData("three")>
+    <InlineData("")>
+    Public Sub InvalidReplyShowsFormAgainAndSavesNothing(count As String)
+        Dim before = HighestId()
+        Using response = Reply(count)
+            Assert.Equal(HttpStatusCode.OK, response.StatusCode)
         End Using
         Assert.Equal(before, HighestId())
     End Sub
