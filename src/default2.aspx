@@ -4,7 +4,7 @@
 <body>
 <form id="Form1" runat="server">
 <h1><asp:Label id="Label6" runat="server">Wedding RSVP</asp:Label></h1>
-<p><asp:Label id="btnName" runat="server">Name</asp:Label><br />
+<p><asp:Label id="lblName" runat="server">Name</asp:Label><br />
 <asp:TextBox id="txtName" runat="server" />
 <asp:RequiredFieldValidator id="RequiredFieldValidator1" runat="server" ControlToValidate="txtName" ErrorMessage="Please enter your name.">*</asp:RequiredFieldValidator></p>
 <p><asp:Label id="Label1" runat="server">Address</asp:Label><br />

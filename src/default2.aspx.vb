@@ -29,7 +29,7 @@ Public Class default2
     Protected WithEvents txtAddress As System.Web.UI.WebControls.TextBox
     Protected WithEvents Label1 As System.Web.UI.WebControls.Label
     Protected WithEvents cmdGetID As System.Data.SqlClient.SqlCommand
-    Protected WithEvents btnName As System.Web.UI.WebControls.Label
+    Protected WithEvents lblName As System.Web.UI.WebControls.Label
     Protected WithEvents txtName As System.Web.UI.WebControls.TextBox
     Protected WithEvents cmdInsert As System.Data.SqlClient.SqlCommand
     Protected WithEvents conn As System.Data.SqlClient.SqlConnection
