@@ -122,7 +122,7 @@ Public Class default2
 
         ' The row is already saved at this point. A count of 0 or less goes to sorry.htm, and a
         ' count of 3, for example, goes to thankyou.htm.
-        If CDbl(txtNumberAttending.Text()) > 0 Then
+        If CDbl(txtNumberAttending.Text) > 0 Then
             Response.Redirect("thankyou.htm")
         Else
             Response.Redirect("sorry.htm")
